@@ -513,7 +513,7 @@ Public Shared Function GetSystemMetrics( _
             cmbMark.Items.Add(rm.GetString("TargetMark01"))
             cmbMark.Items.Add(rm.GetString("TargetMark02"))
             If (txtStr2 = "2") Then
-                cmbMark.Items.Add(rm.GetString("TargetMark01"))
+                cmbMark.Items.Add(rm.GetString("TargetMark03"))
             End If
         Else
             cmbMark.Items.Add(rm.GetString("TargetMark01"))
