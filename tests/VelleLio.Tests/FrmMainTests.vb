@@ -181,9 +181,14 @@ Public Class FrmMainTests
     Public Sub NoticeFlagShowsMsgBox004OnceLoadHasReturned()
         Dim s() As String = Settings()
         s(6) = "1"
+        WriteCapture(s)
         Using boxes As New Dialogs()
-            Dim form As frmMain = Open(s)
-            Assert.Empty(boxes.Seen)
+            Dim form As New frmMain()
+            opened.Add(form)
+            Dim seenInLoad As Integer = -1
+            AddHandler form.Load, Sub() seenInLoad = boxes.Seen.Count
+            form.Show()
+            Assert.Equal(0, seenInLoad)
             Assert.True(PumpUntil(Function() boxes.Seen.Count > 0))
             Assert.Equal({"Confirm: Capture is complete. Please save the data."}, boxes.Seen)
         End Using
