@@ -39,7 +39,8 @@ Module basMassageProc
     Const WM_CLOSE As Integer = &H10
 
     Private hSendWnd As Integer
-    Private OldWndProc As Integer
+    Private OldWndProc As IntPtr
+    Private CallBackWndProc As CallBackWndProcDelegate
 
     Private strClassName As String
     Private strCaptionName As String
@@ -100,19 +101,19 @@ Module basMassageProc
     <DllImport("user32", EntryPoint:="GetWindowLong")> _
     Private Function GetWindowLong _
         (ByVal hwd As Integer, _
-         ByVal nIndex As Integer) As Integer
+         ByVal nIndex As Integer) As IntPtr
     End Function
 
     <DllImport("user32", EntryPoint:="SetWindowLong")> _
     Private Function SetWindowLong _
        (ByVal hwd As Integer, _
         ByVal nIndex As Integer, _
-        ByVal dt As Integer) As Integer
+        ByVal dt As IntPtr) As IntPtr
     End Function
 
     <DllImport("user32", EntryPoint:="CallWindowProc")> _
     Private Function CallWindowProc _
-       (ByVal oldproc As Integer, _
+       (ByVal oldproc As IntPtr, _
         ByVal hwd As Integer, _
         ByVal msg As Integer, _
         ByVal wParam As Integer, _
@@ -170,7 +171,8 @@ Module basMassageProc
 
     Sub FuncLoad(ByVal mhwnd As Integer)
         Dim cm As New WinProcClass
-        Dim CallBackWndProc As New CallBackWndProcDelegate(AddressOf cm.WndProc)
+        ' Kept in a module field so the delegate is not collected while the window lives.
+        CallBackWndProc = New CallBackWndProcDelegate(AddressOf cm.WndProc)
         Dim AddAddressOf As IntPtr
 
         ' RegisterWindowMessage returns the same ID in every process for the same string, so the
@@ -190,6 +192,7 @@ Module basMassageProc
         OldWndProc = GetWindowLong(mhwnd, GWL_WNDPROC)
 
         AddAddressOf = System.Runtime.InteropServices.Marshal.GetFunctionPointerForDelegate(CallBackWndProc)
+        SetWindowLong(mhwnd, GWL_WNDPROC, AddAddressOf)
 
     End Sub
 

@@ -540,6 +540,7 @@ Public Shared Function GetSystemMetrics( _
         basMassageProc.TergetHwnd = m_iTergetHwnd
         ' The handle restored from the settings file is assigned before FuncLoad runs.
         basMassageProc.FuncLoad(Me.Handle)
+        basMassageProc.MessageSendInit(Me.Handle)
 
     End Sub
 
