@@ -65,6 +65,7 @@ static void *message_loop(void *arg)
     struct message m;
     intptr_t proc;
 
+    /* Ends when recv fails: Mono interrupts the thread so that the process can exit. */
     while (recv(w->fd, &m, sizeof m, 0) == sizeof m) {
         pthread_mutex_lock(&lock);
         proc = w->proc;
