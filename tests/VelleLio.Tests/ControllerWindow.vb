@@ -24,12 +24,16 @@ Friend NotInheritable Class ControllerWindow
 
     Friend ReadOnly Handle As Integer
     Private ReadOnly received As New List(Of String)
+    Private ReadOnly names As New Dictionary(Of Integer, String)
     Private ReadOnly window As New NativeWindow()
     Private ReadOnly proc As WindowProc = AddressOf Record
 
     Friend Sub New()
         window.CreateHandle(New CreateParams() With {.Caption = "Controller"})
         Handle = window.Handle.ToInt32()
+        For Each name As String In {"INT", "END", "CSVSAVE", "CPOINT"}
+            names(RegisterWindowMessage("WM_SCICTL_" & name)) = name
+        Next
         SetWindowLong(Handle, GWL_WNDPROC, Marshal.GetFunctionPointerForDelegate(proc))
     End Sub
 
@@ -42,13 +46,12 @@ Friend NotInheritable Class ControllerWindow
     End Property
 
     Private Function Record(ByVal hwnd As Integer, ByVal msg As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
-        For Each name As String In {"INT", "END", "CSVSAVE", "CPOINT"}
-            If msg = RegisterWindowMessage("WM_SCICTL_" & name) Then
-                SyncLock received
-                    received.Add(name & " " & wParam & " " & lParam)
-                End SyncLock
-            End If
-        Next
+        Dim name As String = Nothing
+        If names.TryGetValue(msg, name) Then
+            SyncLock received
+                received.Add(name & " " & wParam & " " & lParam)
+            End SyncLock
+        End If
         Return 0
     End Function
 
