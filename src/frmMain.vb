@@ -1092,6 +1092,9 @@ Public Shared Function GetSystemMetrics( _
         Else
             m_lMargeCnt = m_lMargeCntNow - 1
         End If
+        ' From the top left, so that a shrunken picture is not left scrolled out of sight.
+        Panel1.HorizontalScroll.Value = 0
+        Panel1.VerticalScroll.Value = 0
         PictureBoxMarge()
 
         m_sMarge = cmbMarge.Text
@@ -1111,6 +1114,8 @@ Public Shared Function GetSystemMetrics( _
         lPanel1VScl = lPanel1VScl * dPanel1VScl
         Panel1.VerticalScroll.Value = lPanel1VScl
         Panel1.VerticalScroll.Value = lPanel1VScl
+        ' The scroll position stops at the picture's edges, which the Values alone do not under Mono.
+        Panel1.AutoScrollPosition = New Point(lPanel1HScl, lPanel1VScl)
     End Sub
 
     ''' <summary>

@@ -97,7 +97,7 @@ Public Class FrmMainTests
     End Sub
 
     <Fact>
-    Public Sub EachZoomEntryScalesThePictureShiftedByTheScanStep()
+    Public Sub EachZoomEntryScalesThePictureShiftedByTheScanStepAndKeepsItInView()
         For Each stepShift In {New With {.Step = "200", .Shift = 0}, New With {.Step = "100", .Shift = -1}, New With {.Step = "50", .Shift = -2}}
             Dim s() As String = Settings()
             s(4) = stepShift.Step
@@ -107,6 +107,20 @@ Public Class FrmMainTests
                 Dim factor As Double = 2 ^ (i - 2 + stepShift.Shift)
                 Assert.Equal(New Size(400 * factor, 320 * factor), form.PictureBox1.Size)
             Next
+        Next
+
+        ' With the cursor at the lower right, x2.00 scrolls no further than the picture's edges;
+        ' after x4.00, each size down to x0.25, where the picture fits, shows it at the top left.
+        Dim zoomed As frmMain = Open(Settings())
+        MouseAt(zoomed, 399, 319)
+        zoomed.cmbMarge.SelectedIndex = 3
+        ' Mono counts the scroll bars in the panel's client size.
+        Assert.InRange(zoomed.Panel1.ClientSize.Width - SystemInformation.VerticalScrollBarWidth, 1, zoomed.PictureBox1.Right)
+        Assert.InRange(zoomed.Panel1.ClientSize.Height - SystemInformation.HorizontalScrollBarHeight, 1, zoomed.PictureBox1.Bottom)
+        zoomed.cmbMarge.SelectedIndex = 4
+        For i As Integer = 2 To 0 Step -1
+            zoomed.cmbMarge.SelectedIndex = i
+            Assert.Equal(Point.Empty, zoomed.PictureBox1.Location)
         Next
     End Sub
 
