@@ -3,6 +3,7 @@
 ' message VelleLio posts to it, and sends each line typed on its standard input to VelleLio as an
 ' error text. It runs with mono on the stubs/win32 libraries.
 Imports System.Drawing.Imaging
+Imports System.Globalization
 Imports System.Runtime.InteropServices
 Imports System.Text
 Imports System.Threading
@@ -31,6 +32,8 @@ Module Controller
     Private ReadOnly names As New Dictionary(Of Integer, String)
     Private ReadOnly ended As New ManualResetEvent(False)
     Private ReadOnly csvBytes As New List(Of Byte)
+    ' Texts travel in the ANSI code page of the culture, as on the controller's Windows.
+    Private ReadOnly ansi As Encoding = Encoding.GetEncoding(CultureInfo.CurrentCulture.TextInfo.ANSICodePage)
     Private velleLioHwnd As Integer
 
     Function Main(ByVal args() As String) As Integer
@@ -38,6 +41,9 @@ Module Controller
             Console.Error.WriteLine("usage: mono Controller.exe IMAGE")
             Return 2
         End If
+        ' The terminal's encoding, whatever the culture's.
+        Console.InputEncoding = Encoding.UTF8
+        Console.OutputEncoding = New UTF8Encoding(False)
         Dim window As New NativeWindow()
         window.CreateHandle(New CreateParams() With {.Caption = "Controller"})
         Dim hwnd As Integer = window.Handle.ToInt32()
@@ -107,7 +113,7 @@ Module Controller
                 ElseIf wParam = USER_MSG_CHAR Then
                     csvBytes.Add(CByte(lParam And &HFF))
                 ElseIf wParam = USER_MSG_END Then
-                    Console.WriteLine("CSVSAVE: " & Encoding.Default.GetString(csvBytes.ToArray()))
+                    Console.WriteLine("CSVSAVE: " & ansi.GetString(csvBytes.ToArray()))
                 End If
             Case "WM_SCICTL_END"
                 Console.WriteLine("END")
@@ -125,7 +131,7 @@ Module Controller
                 Console.WriteLine("No INT from VelleLio yet: not sent.")
             Else
                 PostMessage(velleLioHwnd, msg, USER_MSG_START, 0)
-                For Each b As Byte In Encoding.Default.GetBytes(line)
+                For Each b As Byte In ansi.GetBytes(line)
                     PostMessage(velleLioHwnd, msg, USER_MSG_CHAR, b)
                 Next
                 PostMessage(velleLioHwnd, msg, USER_MSG_END, 0)

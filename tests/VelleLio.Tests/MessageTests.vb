@@ -61,6 +61,18 @@ Public Class MessageTests
             controller.PostError(form.Handle.ToInt32(), "Probe stopped")
             Assert.True(PumpUntil(Function() boxes.Seen.Count > 0))
             Assert.Equal({"エラー: Probe stopped"}, boxes.Seen)
+
+            ' A byte above &H7F leads a double-byte character of the culture's ANSI code page.
+            Dim previous As Globalization.CultureInfo = Globalization.CultureInfo.DefaultThreadCurrentCulture
+            Globalization.CultureInfo.DefaultThreadCurrentCulture = New Globalization.CultureInfo("ja-JP")
+            Try
+                Dim bytes() As Byte = Text.Encoding.GetEncoding(932).GetBytes("温")
+                controller.PostError(form.Handle.ToInt32(), String.Concat(bytes.Select(Function(b) ChrW(b))))
+                Assert.True(PumpUntil(Function() boxes.Seen.Count > 1))
+            Finally
+                Globalization.CultureInfo.DefaultThreadCurrentCulture = previous
+            End Try
+            Assert.Equal("エラー: 温", boxes.Seen(1))
         End Using
     End Sub
 End Class
