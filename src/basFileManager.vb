@@ -83,9 +83,9 @@ Module basFileManager
             .Filter = FilterStr
             ' FilterIndex is 1-based, so the dialog opens on the second pair of FilterStr.
             .FilterIndex = 2 '"Set Display Type
-            ' The dialog result is not read. Success is judged only by FileName being non-empty
-            ' after the dialog closes.
-            .ShowDialog()
+            ' A cancelled dialog empties FileName, so that a seed name preset in mode 3 is neither
+            ' returned nor deleted. Success is judged by FileName being non-empty.
+            If .ShowDialog() <> DialogResult.OK Then .FileName = ""
             On Error GoTo 0
             '-------------------------------------------------
             '   Get Return value "OK" only
@@ -145,14 +145,14 @@ CommonDialogSaveFileError1:
         InitialFileName = FileOpenErrFix(OpenFilePath, "Temp.csv")
         With OpenFileDlg
             .Reset()
-            ' Mode 2 passes the seed path itself as the starting folder, not its parent. Values
+            ' Mode 2 starts in the folder of the seed path, as in CommonDialogSaveFile. Values
             ' outside 0 to 3 leave the settings made by Reset.
             If OpenFileMode = 0 Then
                 .InitialDirectory = ""
             ElseIf OpenFileMode = 1 Then
                 .InitialDirectory = My.Application.Info.DirectoryPath
             ElseIf OpenFileMode = 2 Then
-                .InitialDirectory = InitialFileName
+                .InitialDirectory = GetFilePathExceptForFileName(InitialFileName, 1)
             ElseIf OpenFileMode = 3 Then
                 .FileName = InitialFileName
             End If
@@ -174,7 +174,9 @@ CommonDialogSaveFileError1:
             .Filter = FilterStr
             ' FilterIndex is 1-based, so the dialog opens on the second pair of FilterStr.
             .FilterIndex = 2
-            .ShowDialog()
+            ' A cancelled dialog empties FileName, so that a seed name preset in mode 3 is not
+            ' returned.
+            If .ShowDialog() <> DialogResult.OK Then .FileName = ""
             '
             '   Set "open file" (Common dialog box)
             '
@@ -242,6 +244,8 @@ CommonDialogOpenFileError1:
         Exit Function
 
 FileOpenTestError:
+        ' A file that opened but could not be read is closed again.
+        FileClose(TestFileNumber)
         FileOpenTest = False
 
     End Function
