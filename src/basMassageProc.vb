@@ -40,6 +40,7 @@ Module basMassageProc
 
     Private hSendWnd As Integer
     Private OldWndProc As IntPtr
+    Private hLoadWnd As Integer
     Private CallBackWndProc As CallBackWndProcDelegate
 
     Private strClassName As String
@@ -190,6 +191,7 @@ Module basMassageProc
         ' The current window procedure is kept so WinProcClass.WndProc can pass unhandled messages
         ' on to it.
         OldWndProc = GetWindowLong(mhwnd, GWL_WNDPROC)
+        hLoadWnd = mhwnd
 
         AddAddressOf = System.Runtime.InteropServices.Marshal.GetFunctionPointerForDelegate(CallBackWndProc)
         SetWindowLong(mhwnd, GWL_WNDPROC, AddAddressOf)
@@ -197,7 +199,7 @@ Module basMassageProc
     End Sub
 
     Sub FuncUnLoad()
-        Dim hWnd As Integer
+        Dim hWnd As Integer = hLoadWnd
         SetWindowLong(hWnd, GWL_WNDPROC, OldWndProc)
     End Sub
 
@@ -425,7 +427,8 @@ Module basMassageProc
 
     ''' <summary>
     ''' The reverse of WaitShellEnd: it polls until the process reports STILL_ACTIVE, meaning it is
-    ''' running.
+    ''' running. It returns at once when the process cannot be opened or reports another exit
+    ''' code, as it has then ended.
     ''' </summary>
     Sub WaitShellStart()
         If m_iShellEndProcessID = 0 Then Exit Sub
@@ -436,7 +439,7 @@ Module basMassageProc
         Do
             lResult = GetExitCodeProcess(lHandle, lpExitCode)
             Application.DoEvents()
-        Loop While lpExitCode <> STILL_ACTIVE
+        Loop While lpExitCode <> STILL_ACTIVE And lResult = 0 And lHandle <> 0
         lResult = CloseHandle(lHandle)
     End Sub
 
