@@ -36,6 +36,8 @@ Module basSubMain
             ' Only a file whose first line is exactly "[SETTING]" is read; otherwise both switches
             ' stay 0.
             If sLineData = "[SETTING]" Then
+                ' A file that ends early keeps the switches read so far and is still closed.
+                On Error GoTo CloseSettingFile
                 ' Reads 1 to 14 after the header are discarded, read 15 is the product switch and
                 ' read 16 the country switch, so adding or removing a line above them shifts both.
                 sLineData = LineInput(iFile)
@@ -59,9 +61,11 @@ Module basSubMain
                 lCountrySw = CLng(Val(sLineData))
             End If
 
+CloseSettingFile:
             ' ---------------------------------------------
             FileClose(iFile)
             ' ---------------------------------------------
+            On Error GoTo 0
         End If
 
         Dim LOCALE_SYSTEM_DEFAULT As Integer
