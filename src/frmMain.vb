@@ -169,6 +169,10 @@ Public Shared Function GetSystemMetrics( _
         Dim iFile As Integer
         Dim sOut As String
 
+        ' Load closes the form without an image when the capture files cannot be opened. The
+        ' settings file, which it has not read then, is left as it is.
+        If PictureBox1.Image Is Nothing Then Exit Sub
+
         ' FormClosing cancels the close in modes 1 and 3 while the mark is outside the clip
         ' region, so reaching here means it is inside. A No answer leaves the Back values as they
         ' were loaded, so the previous origin is written out.
@@ -234,13 +238,15 @@ Public Shared Function GetSystemMetrics( _
         PrintLine(iFile, sOut)
         sOut = Trim(Str(m_lOrgSetShiftEnable))
         PrintLine(iFile, sOut)
-        sOut = Trim(Str(Me.Top))
+        ' A minimized window is saved at the place and size it had before, so it reopens in view.
+        Dim rcWindow As Rectangle = If(Me.WindowState = FormWindowState.Minimized, Me.RestoreBounds, Me.Bounds)
+        sOut = Trim(Str(rcWindow.Top))
         PrintLine(iFile, sOut)
-        sOut = Trim(Str(Me.Height))
+        sOut = Trim(Str(rcWindow.Height))
         PrintLine(iFile, sOut)
-        sOut = Trim(Str(Me.Left))
+        sOut = Trim(Str(rcWindow.Left))
         PrintLine(iFile, sOut)
-        sOut = Trim(Str(Me.Width))
+        sOut = Trim(Str(rcWindow.Width))
         PrintLine(iFile, sOut)
         sOut = Trim(Str(m_lLcidAutoSelect))
         PrintLine(iFile, sOut)
@@ -304,8 +310,6 @@ Public Shared Function GetSystemMetrics( _
         m_sSaveDataFilePath = ""
         m_iTergetHwnd = 0
         m_lOrgSettingFlg = 1
-        m_lBlackCircleX = m_lMargeDefX / 2
-        m_lBlackCircleY = m_lMargeDefY / 2
         m_lScanStep = 100
         txtStr2 = "0"
         m_iMsgBoxDispFlag = 0
@@ -313,9 +317,9 @@ Public Shared Function GetSystemMetrics( _
         m_dOrgSetShift = 0
         m_lOrgSetShiftEnable = 0
         Me.Top = 1
-        Me.Height = 1
+        Me.Height = 480
         Me.Left = 1
-        Me.Width = 1
+        Me.Width = 640
         m_lLcidAutoSelect = 0
         m_lLcid = 0
         m_lDispNegPosInvert = 0
@@ -342,6 +346,9 @@ Public Shared Function GetSystemMetrics( _
         m_lMargeDefY = PictureBox1.Height
         m_lMargeDefX = PictureBox1.Width
         PictureBox1.SizeMode = PictureBoxSizeMode.Zoom
+        ' The default mark is the centre of the image, whose size is known from here on.
+        m_lBlackCircleX = m_lMargeDefX / 2
+        m_lBlackCircleY = m_lMargeDefY / 2
 
 
         If (basFileManager.FileOpenTest(m_sIniFileSavePath)) Then
@@ -353,6 +360,8 @@ Public Shared Function GetSystemMetrics( _
             ' the defaults set above. Val turns a line with no leading number into 0.
             txtStr = LineInput(iFile)
             If (txtStr = "[SETTING]") Then
+                ' A file that ends early keeps the values read so far and is still closed.
+                On Error GoTo CloseSettingFile
 
                 txtStr = LineInput(iFile)
                 m_iTergetHwnd = Val(txtStr)
@@ -411,7 +420,9 @@ Public Shared Function GetSystemMetrics( _
                 m_sSaveDataFilePath = txtStr
             End If
 
+CloseSettingFile:
             FileClose(iFile)
+            On Error GoTo 0
         End If
 
         ' Runs after the settings are read so the saved invert state picks the bitmap; it may
@@ -1196,13 +1207,15 @@ Public Shared Function GetSystemMetrics( _
 
     ''' <summary>
     ''' 0 shows the first temporary bitmap and any other value the second. Image.FromFile keeps its
-    ''' file open while the Image exists.
+    ''' file open while the Image exists, so the image shown before is disposed.
     ''' </summary>
     Private Sub DispNegPosInvert()
+        Dim imgOld As Image = PictureBox1.Image
         If (m_lDispNegPosInvert = 0) Then
             PictureBox1.Image = Image.FromFile(m_sBmpFilePath)
         Else
             PictureBox1.Image = Image.FromFile(m_sBmpFilePath2)
         End If
+        imgOld.Dispose()
     End Sub
 End Class
