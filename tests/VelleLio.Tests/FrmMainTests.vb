@@ -43,6 +43,7 @@ Public Class FrmMainTests
             Assert.Equal({"Error: The captured image files cannot be opened. VelleLio will close."}, boxes.Seen)
             Assert.True(form.IsDisposed)
         End Using
+        Assert.Equal({"[SETTING]"}.Concat(Settings()), File.ReadAllLines(IniPath))
     End Sub
 
     <Fact>
@@ -145,6 +146,19 @@ Public Class FrmMainTests
         Assert.False(File.Exists(dataPath))
         form.Close()
         Assert.Equal(dataPath, File.ReadAllLines(IniPath)(18))
+    End Sub
+
+    <Fact>
+    Public Sub FileDialogsCancelledOnASeedFileReturnFalseAndKeepIt()
+        Dim dataPath As String = Path.GetTempPath() & "data.try"
+        File.WriteAllText(dataPath, "old data")
+        Dim seed As String = dataPath
+        Using boxes As New Dialogs(DialogResult.Cancel, DialogResult.Cancel)
+            Assert.False(basFileManager.CommonDialogSaveFile("Save", "All (*.*)|*.*|Data (*.try)|*.try", seed, 3))
+            Assert.False(basFileManager.CommonDialogOpenFile("Open", "All (*.*)|*.*|Data (*.try)|*.try", seed, 3))
+            Assert.Equal(2, boxes.Seen.Count)
+        End Using
+        Assert.True(File.Exists(dataPath))
     End Sub
 
     <Fact>

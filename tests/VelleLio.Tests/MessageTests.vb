@@ -55,6 +55,17 @@ Public Class MessageTests
         Assert.Equal(19, File.ReadAllLines(IniPath).Length)
     End Sub
 
+    <Runtime.InteropServices.DllImport("user32")>
+    Private Shared Function GetWindowLong(ByVal hwnd As Integer, ByVal index As Integer) As IntPtr
+    End Function
+
+    <Fact>
+    Public Sub UnloadGivesTheFormBackTheWindowProcedureItHadBeforeLoad()
+        ' The stand-in's windows have no procedure of their own until one is set.
+        basMassageProc.FuncUnLoad()
+        Assert.Equal(IntPtr.Zero, GetWindowLong(form.Handle.ToInt32(), -4))
+    End Sub
+
     <Fact>
     Public Sub ErrorTextFromTheControllerIsShownTitledError()
         Using boxes As New Dialogs()
