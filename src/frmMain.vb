@@ -260,7 +260,7 @@ Public Shared Function GetSystemMetrics( _
         FileClose(iFile)
 
         ' This is sent after FileClose, so the settings file is complete by then.
-        basMassageProc.MessageSendEnd()
+        basMessageProc.MessageSendEnd()
 
     End Sub
 
@@ -548,10 +548,10 @@ CloseSettingFile:
         cmbMarge.Select()
 
         ' 光学プローブ制御システムへの通知
-        basMassageProc.TergetHwnd = m_iTergetHwnd
+        basMessageProc.TergetHwnd = m_iTergetHwnd
         ' The handle restored from the settings file is assigned before FuncLoad runs.
-        basMassageProc.FuncLoad(Me.Handle)
-        basMassageProc.MessageSendInit(Me.Handle)
+        basMessageProc.FuncLoad(Me.Handle)
+        basMessageProc.MessageSendInit(Me.Handle)
 
     End Sub
 
@@ -1189,7 +1189,7 @@ CloseSettingFile:
             Exit Sub
         End If
 
-        basMassageProc.MessageSendCsvsave(m_sSaveDataFilePath)
+        basMessageProc.MessageSendCsvsave(m_sSaveDataFilePath)
     End Sub
 
     Private Sub cmdNegPos_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdNegPos.Click
@@ -1202,7 +1202,7 @@ CloseSettingFile:
         ' The new state is shown first and then reported to the controller.
         DispNegPosInvert()
 
-        basMassageProc.MessageSendNegPosInvert(m_lDispNegPosInvert)
+        basMessageProc.MessageSendNegPosInvert(m_lDispNegPosInvert)
     End Sub
 
     ''' <summary>

@@ -62,7 +62,7 @@ Public Class MessageTests
     <Fact>
     Public Sub UnloadGivesTheFormBackTheWindowProcedureItHadBeforeLoad()
         ' The stand-in's windows have no procedure of their own until one is set.
-        basMassageProc.FuncUnLoad()
+        basMessageProc.FuncUnLoad()
         Assert.Equal(IntPtr.Zero, GetWindowLong(form.Handle.ToInt32(), -4))
     End Sub
 

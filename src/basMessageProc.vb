@@ -7,7 +7,7 @@ Imports System.Runtime.InteropServices
 ''' Drives a companion window through registered messages; text goes one byte per message, framed by
 ''' start and end messages.
 ''' </summary>
-Module basMassageProc
+Module basMessageProc
 
     ''' <summary>
     ''' Field order and sizes must match the Win32 OSVERSIONINFO; szCSDVersion is a fixed
