@@ -45,7 +45,7 @@ Module basMessageProc
 
     Private strClassName As String
     Private strCaptionName As String
-    Private m_iTergetHwnd As Integer
+    Private m_iTargetHwnd As Integer
 
     ''' <summary>
     ''' Message IDs are filled by FuncLoad and stay 0 until it runs.
@@ -162,8 +162,8 @@ Module basMessageProc
             hwndAcquire = FindWindow(strClassName, Nothing)
         ElseIf Len(strCaptionName) Then
             hwndAcquire = FindWindow(Nothing, strCaptionName)
-        ElseIf m_iTergetHwnd Then
-            hwndAcquire = m_iTergetHwnd
+        ElseIf m_iTargetHwnd Then
+            hwndAcquire = m_iTargetHwnd
         Else
             hwndAcquire = 0
         End If
@@ -360,7 +360,7 @@ Module basMessageProc
 
 
     ''' <summary>
-    ''' Setting any one of ClassName, CaptionName or TergetHwnd clears the other two, so only one
+    ''' Setting any one of ClassName, CaptionName or TargetHwnd clears the other two, so only one
     ''' lookup method is active at a time.
     ''' </summary>
     Public Property ClassName() As String
@@ -370,7 +370,7 @@ Module basMessageProc
         Set(ByVal Value As String)
             strClassName = Value
             strCaptionName = ""
-            m_iTergetHwnd = 0
+            m_iTargetHwnd = 0
         End Set
     End Property
 
@@ -381,17 +381,17 @@ Module basMessageProc
         Set(ByVal Value As String)
             strCaptionName = Value
             strClassName = ""
-            m_iTergetHwnd = 0
+            m_iTargetHwnd = 0
         End Set
 
     End Property
 
-    Public Property TergetHwnd() As Integer
+    Public Property TargetHwnd() As Integer
         Get
-            TergetHwnd = m_iTergetHwnd
+            TargetHwnd = m_iTargetHwnd
         End Get
         Set(ByVal Value As Integer)
-            m_iTergetHwnd = Value
+            m_iTargetHwnd = Value
             strCaptionName = ""
             strClassName = ""
         End Set

@@ -120,7 +120,7 @@ Public Shared Function GetSystemMetrics( _
     Dim m_lCircleSize2 As Long
     Dim m_lCircleSizeMerge As Long
     Dim m_lScanStep As Long
-    Dim m_lTergetMarkMode As Long
+    Dim m_lTargetMarkMode As Long
     ''' <summary>
     ''' 0 hides the mark selector and disables dragging; 1 and 3 enforce the clip region on close; 2
     ''' fills the mark list differently.
@@ -140,7 +140,7 @@ Public Shared Function GetSystemMetrics( _
     Dim m_sBmpFilePath As String
     Dim m_sBmpFilePath2 As String
     Dim m_iMarkSelectedIndexBackup As Integer
-    Dim m_iTergetHwnd As Integer
+    Dim m_iTargetHwnd As Integer
     Dim m_iMsgBoxDispFlag As Integer
     Dim m_sMarge As String
     ''' <summary>
@@ -218,7 +218,7 @@ Public Shared Function GetSystemMetrics( _
         ' the same place there, or every later value lands in the wrong variable.
         sOut = "[SETTING]"
         PrintLine(iFile, sOut)
-        sOut = Trim(Str(m_iTergetHwnd))
+        sOut = Trim(Str(m_iTargetHwnd))
         PrintLine(iFile, sOut)
         sOut = Trim(Str(m_lOrgSettingFlg))
         PrintLine(iFile, sOut)
@@ -308,7 +308,7 @@ Public Shared Function GetSystemMetrics( _
         m_lSplitCommandLeft = 135
         m_lNotLineCrossEffectFlag = 0
         m_sSaveDataFilePath = ""
-        m_iTergetHwnd = 0
+        m_iTargetHwnd = 0
         m_lOrgSettingFlg = 1
         m_lScanStep = 100
         txtStr2 = "0"
@@ -364,7 +364,7 @@ Public Shared Function GetSystemMetrics( _
                 On Error GoTo CloseSettingFile
 
                 txtStr = LineInput(iFile)
-                m_iTergetHwnd = Val(txtStr)
+                m_iTargetHwnd = Val(txtStr)
 
                 txtStr = LineInput(iFile)
                 m_lOrgSettingFlg = Val(txtStr)
@@ -548,7 +548,7 @@ CloseSettingFile:
         cmbMarge.Select()
 
         ' 光学プローブ制御システムへの通知
-        basMessageProc.TergetHwnd = m_iTergetHwnd
+        basMessageProc.TargetHwnd = m_iTargetHwnd
         ' The handle restored from the settings file is assigned before FuncLoad runs.
         basMessageProc.FuncLoad(Me.Handle)
         basMessageProc.MessageSendInit(Me.Handle)
