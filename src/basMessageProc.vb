@@ -50,15 +50,15 @@ Module basMessageProc
     ''' <summary>
     ''' Message IDs are filled by FuncLoad and stay 0 until it runs.
     ''' </summary>
-    Private WmUser01 As Integer
-    Private WmUser02 As Integer
-    Private WmUser03 As Integer
-    Private WmUser04 As Integer
-    Private WmUser05 As Integer
-    Private WmUser06 As Integer
-    Private WmUser07 As Integer
-    Private WmUser08 As Integer
-    Private WmUser09 As Integer
+    Private WmInt As Integer
+    Private WmEnd As Integer
+    Private WmCsvOpen As Integer
+    Private WmCsvSave As Integer
+    Private WmPict As Integer
+    Private WmCalc As Integer
+    Private WmCWidth As Integer
+    Private WmCPoint As Integer
+    Private WmErr As Integer
 
     Private Const PROCESS_QUERY_INFORMATION As Integer = &H400
     Private Const STILL_ACTIVE As Integer = &H103
@@ -178,15 +178,15 @@ Module basMessageProc
 
         ' RegisterWindowMessage returns the same ID in every process for the same string, so the
         ' companion must register identical names.
-        WmUser01 = RegisterWindowMessage("WM_SCICTL_INT")
-        WmUser02 = RegisterWindowMessage("WM_SCICTL_END")
-        WmUser03 = RegisterWindowMessage("WM_SCICTL_CSVOPEN")
-        WmUser04 = RegisterWindowMessage("WM_SCICTL_CSVSAVE")
-        WmUser05 = RegisterWindowMessage("WM_SCICTL_PICT")
-        WmUser06 = RegisterWindowMessage("WM_SCICTL_CALC")
-        WmUser07 = RegisterWindowMessage("WM_SCICTL_CWIDTH")
-        WmUser08 = RegisterWindowMessage("WM_SCICTL_CPOINT")
-        WmUser09 = RegisterWindowMessage("WM_SCICTL_ERR")
+        WmInt = RegisterWindowMessage("WM_SCICTL_INT")
+        WmEnd = RegisterWindowMessage("WM_SCICTL_END")
+        WmCsvOpen = RegisterWindowMessage("WM_SCICTL_CSVOPEN")
+        WmCsvSave = RegisterWindowMessage("WM_SCICTL_CSVSAVE")
+        WmPict = RegisterWindowMessage("WM_SCICTL_PICT")
+        WmCalc = RegisterWindowMessage("WM_SCICTL_CALC")
+        WmCWidth = RegisterWindowMessage("WM_SCICTL_CWIDTH")
+        WmCPoint = RegisterWindowMessage("WM_SCICTL_CPOINT")
+        WmErr = RegisterWindowMessage("WM_SCICTL_ERR")
 
         ' The current window procedure is kept so WinProcClass.WndProc can pass unhandled messages
         ' on to it.
@@ -207,14 +207,14 @@ Module basMessageProc
         hSendWnd = hwndAcquire()
         If hSendWnd Then
             ' wParam carries this program's window handle.
-            PostMessage(hSendWnd, WmUser01, lWndHandle, 0)
+            PostMessage(hSendWnd, WmInt, lWndHandle, 0)
         End If
     End Sub
 
     Sub MessageSendEnd()
         hSendWnd = hwndAcquire()
         If hSendWnd Then
-            PostMessage(hSendWnd, WmUser02, 0, 0)
+            PostMessage(hSendWnd, WmEnd, 0, 0)
         End If
     End Sub
 
@@ -228,7 +228,7 @@ Module basMessageProc
         Dim icngval As Integer
         Dim ilopval As Integer
         hSendWnd = hwndAcquire()
-        lresult = PostMessage(hSendWnd, WmUser03, USER_MSG_START, 0)
+        lresult = PostMessage(hSendWnd, WmCsvOpen, USER_MSG_START, 0)
         For ilopval = 1 To Len(sSendStr)
             lCode = Asc(Mid$(sSendStr, ilopval, 1))
             ' Asc can return a negative value for a double-byte character, and the mask brings it
@@ -238,14 +238,14 @@ Module basMessageProc
                 ' A double-byte code is sent high byte first: &H82A0 posts &H82 (130), then &HA0
                 ' (160). The low byte is masked off first, so the division is exact.
                 icngval = (lCode And &HFF00) / &H100
-                lresult = PostMessage(hSendWnd, WmUser03, USER_MSG_CHAR, icngval)
+                lresult = PostMessage(hSendWnd, WmCsvOpen, USER_MSG_CHAR, icngval)
                 lCode = lCode And &HFF
-                lresult = PostMessage(hSendWnd, WmUser03, USER_MSG_CHAR, lCode)
+                lresult = PostMessage(hSendWnd, WmCsvOpen, USER_MSG_CHAR, lCode)
             Else
-                lresult = PostMessage(hSendWnd, WmUser03, USER_MSG_CHAR, lCode)
+                lresult = PostMessage(hSendWnd, WmCsvOpen, USER_MSG_CHAR, lCode)
             End If
         Next
-        lresult = PostMessage(hSendWnd, WmUser03, USER_MSG_END, 0)
+        lresult = PostMessage(hSendWnd, WmCsvOpen, USER_MSG_END, 0)
     End Sub
 
 
@@ -258,30 +258,30 @@ Module basMessageProc
         Dim icngval As Integer
         Dim ilopval As Integer
         hSendWnd = hwndAcquire()
-        lresult = PostMessage(hSendWnd, WmUser04, USER_MSG_START, 0)
+        lresult = PostMessage(hSendWnd, WmCsvSave, USER_MSG_START, 0)
         For ilopval = 1 To Len(sSendStr)
             lCode = Asc(Mid$(sSendStr, ilopval, 1))
             lCode = lCode And &HFFFF
             If lCode > &H100 Then
                 icngval = (lCode And &HFF00) / &H100
-                lresult = PostMessage(hSendWnd, WmUser04, USER_MSG_CHAR, icngval)
+                lresult = PostMessage(hSendWnd, WmCsvSave, USER_MSG_CHAR, icngval)
                 lCode = lCode And &HFF
-                lresult = PostMessage(hSendWnd, WmUser04, USER_MSG_CHAR, lCode)
+                lresult = PostMessage(hSendWnd, WmCsvSave, USER_MSG_CHAR, lCode)
             Else
-                lresult = PostMessage(hSendWnd, WmUser04, USER_MSG_CHAR, lCode)
+                lresult = PostMessage(hSendWnd, WmCsvSave, USER_MSG_CHAR, lCode)
             End If
         Next
-        lresult = PostMessage(hSendWnd, WmUser04, USER_MSG_END, 0)
+        lresult = PostMessage(hSendWnd, WmCsvSave, USER_MSG_END, 0)
     End Sub
 
     Sub MessageSendPict()
         hSendWnd = hwndAcquire()
-        PostMessage(hSendWnd, WmUser05, 0, 0)
+        PostMessage(hSendWnd, WmPict, 0, 0)
     End Sub
 
     Sub MessageSendCalc()
         hSendWnd = hwndAcquire()
-        PostMessage(hSendWnd, WmUser06, 0, 0)
+        PostMessage(hSendWnd, WmCalc, 0, 0)
     End Sub
 
     ''' <summary>
@@ -289,12 +289,12 @@ Module basMessageProc
     ''' </summary>
     Sub MessageSendCwidth(ByVal iVal As Integer)
         hSendWnd = hwndAcquire()
-        PostMessage(hSendWnd, WmUser07, iVal, 0)
+        PostMessage(hSendWnd, WmCWidth, iVal, 0)
     End Sub
 
     Sub MessageSendNegPosInvert(ByVal iVal As Integer)
         hSendWnd = hwndAcquire()
-        PostMessage(hSendWnd, WmUser08, iVal, 0)
+        PostMessage(hSendWnd, WmCPoint, iVal, 0)
     End Sub
 
     Public Delegate Function CallBackWndProcDelegate(ByVal hwindow As Integer, ByVal message As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
@@ -310,7 +310,7 @@ Module basMessageProc
 
         Public Function WndProc(ByVal hwindow As Integer, ByVal message As Integer, ByVal wParam As Integer, ByVal lParam As Integer) As Integer
             Select Case message
-                Case WmUser09
+                Case WmErr
                     Select Case wParam
 
                         Case USER_MSG_START
@@ -348,10 +348,10 @@ Module basMessageProc
                             Exit Function
 
                     End Select
-                Case WmUser02
+                Case WmEnd
 
             End Select
-            ' Every other message, WmUser02 included, goes to the window procedure saved in
+            ' Every other message, WmEnd included, goes to the window procedure saved in
             ' OldWndProc.
             WndProc = CallWindowProc(OldWndProc, hwindow, message, wParam, lParam)
         End Function
