@@ -68,18 +68,18 @@ CloseSettingFile:
             On Error GoTo 0
         End If
 
-        Dim LOCALE_SYSTEM_DEFAULT As Integer
+        Dim iLcid As Integer
         ' A nonzero product switch uses the user's Windows locale; zero takes the country switch
         ' as the locale ID itself.
         If CBool(lProductSw) = True Then
-            LOCALE_SYSTEM_DEFAULT = GetUserDefaultLCID()
+            iLcid = GetUserDefaultLCID()
         Else
-            LOCALE_SYSTEM_DEFAULT = CInt(lCountrySw)
+            iLcid = CInt(lCountrySw)
         End If
 
         ' &H411 is Japanese (Japan); any other ID, including 0 when no INI is present, gives
         ' English.
-        If LOCALE_SYSTEM_DEFAULT = &H411 Then
+        If iLcid = &H411 Then
             Thread.CurrentThread.CurrentUICulture = System.Globalization.CultureInfo.GetCultureInfoByIetfLanguageTag("ja-JP")
         Else
             Thread.CurrentThread.CurrentUICulture = System.Globalization.CultureInfo.GetCultureInfoByIetfLanguageTag("en")

@@ -130,8 +130,8 @@ Public Shared Function GetSystemMetrics( _
     Dim m_lMouseMoveDelayFlag2 As Long
     Dim m_lSplitCommandWidth As Long
     Dim m_lSplitCommandLeft As Long
-    Dim m_lTemp1 As Long
-    Dim m_lTemp2 As Long
+    Dim m_lCrossX As Long
+    Dim m_lCrossY As Long
     ''' <summary>
     ''' Nonzero while the two segments do not cross; in mode 2, closing is refused while it is set.
     ''' </summary>
@@ -298,7 +298,7 @@ Public Shared Function GetSystemMetrics( _
         Dim rm As New Resources.ResourceManager("VelleLio.frmMain", GetType(VelleLio.frmMain).Assembly)
         Dim iFile As Integer
         Dim txtStr As String
-        Dim txtStr2 As String
+        Dim txtMarkIndex As String
         Dim lCnt As Long
         Dim sngX As Single
 
@@ -311,7 +311,7 @@ Public Shared Function GetSystemMetrics( _
         m_iTargetHwnd = 0
         m_lOrgSettingFlg = 1
         m_lScanStep = 100
-        txtStr2 = "0"
+        txtMarkIndex = "0"
         m_iMsgBoxDispFlag = 0
         m_sMarge = "x1.00"
         m_dOrgSetShift = 0
@@ -381,7 +381,7 @@ Public Shared Function GetSystemMetrics( _
                 txtStr = LineInput(iFile)
                 ' The saved mark index is held as text until cmbMark is filled below, since it
                 ' decides whether a third item is added.
-                txtStr2 = txtStr
+                txtMarkIndex = txtStr
 
                 txtStr = LineInput(iFile)
                 m_iMsgBoxDispFlag = Val(txtStr)
@@ -523,7 +523,7 @@ CloseSettingFile:
         If (m_lOrgSettingFlg = 2) Then
             cmbMark.Items.Add(rm.GetString("TargetMark01"))
             cmbMark.Items.Add(rm.GetString("TargetMark02"))
-            If (txtStr2 = "2") Then
+            If (txtMarkIndex = "2") Then
                 cmbMark.Items.Add(rm.GetString("TargetMark03"))
             End If
         Else
@@ -535,7 +535,7 @@ CloseSettingFile:
         rm = Nothing
         ' This raises cmbMark_SelectedIndexChanged. The explicit LineCrossRefresh below also
         ' covers index 0, where no change is seen against the initial backup value of 0.
-        cmbMark.SelectedIndex = Val(txtStr2)
+        cmbMark.SelectedIndex = Val(txtMarkIndex)
 
         LineCrossRefresh()
 
@@ -648,9 +648,9 @@ CloseSettingFile:
         m_lLine12X2Pix = (m_lMargeDefX / PictureBox1.Width) * m_lLine12X2
         m_lLine12Y2Pix = (m_lMargeDefY / PictureBox1.Height) * m_lLine12Y2
 
-        m_lTemp1 = m_lBlackCircleX / (m_lMargeDefX / PictureBox1.Width)
-        m_lTemp2 = m_lBlackCircleY / (m_lMargeDefY / PictureBox1.Height)
-        ' m_lTemp1/2 place the yellow intersection circle in PictureBox1_Paint; m_lNowX/Y place
+        m_lCrossX = m_lBlackCircleX / (m_lMargeDefX / PictureBox1.Width)
+        m_lCrossY = m_lBlackCircleY / (m_lMargeDefY / PictureBox1.Height)
+        ' m_lCrossX/Y place the yellow intersection circle in PictureBox1_Paint; m_lNowX/Y place
         ' the other marks.
         m_lPixNowX = m_lBlackCircleX
         m_lPixNowY = m_lBlackCircleY
@@ -700,7 +700,7 @@ CloseSettingFile:
         Dim dXd As Double
         Dim dXx As Double
         Dim dYx As Double
-        Dim lLocationXTmp As Long
+        Dim lHandleRadius As Long
 
         ' Held in display pixels and clamped to the control, since the cursor can be reported
         ' outside it while a button is held.
@@ -717,14 +717,14 @@ CloseSettingFile:
             If (m_lOrgSettingFlg <> 0) Then
                 If (cmbMark.SelectedIndex = 2) Then
                     ' 始点線１Pointを動かす
-                    lLocationXTmp = CLng(m_lCircleSize2 / 2)
+                    lHandleRadius = CLng(m_lCircleSize2 / 2)
                     ' An endpoint is grabbed when no endpoint is held and the cursor is within
                     ' m_lCircleSize2/2 display pixels of it on both axes. m_lMouseMoveDelayFlag2
                     ' records the held endpoint (1 to 4), so a fast drag keeps moving it after the
                     ' cursor leaves the grab square. The lock applies only when the previous move
                     ' event also had a button down.
-                    If ((((m_lLine11X1 + lLocationXTmp) > m_lLocationX And (m_lLine11X1 - lLocationXTmp) < m_lLocationX) And _
-                            ((m_lLine11Y1 + lLocationXTmp) > m_lLocationY And (m_lLine11Y1 - lLocationXTmp) < m_lLocationY)) And m_lMouseMoveDelayFlag2 = 0) _
+                    If ((((m_lLine11X1 + lHandleRadius) > m_lLocationX And (m_lLine11X1 - lHandleRadius) < m_lLocationX) And _
+                            ((m_lLine11Y1 + lHandleRadius) > m_lLocationY And (m_lLine11Y1 - lHandleRadius) < m_lLocationY)) And m_lMouseMoveDelayFlag2 = 0) _
                             Or (m_lMouseMoveDelayFlag <> 0 And m_lMouseMoveDelayFlag2 = 1) Then
                         m_lMouseMoveDelayFlag2 = 1
                         m_lLine11X1 = m_lLocationX
@@ -732,8 +732,8 @@ CloseSettingFile:
                         m_lLine11X1Pix = (m_lMargeDefX / PictureBox1.Width) * m_lLine11X1
                         m_lLine11Y1Pix = (m_lMargeDefY / PictureBox1.Height) * m_lLine11Y1
                         ' 始点線２Pointを動かす
-                    ElseIf ((((m_lLine11X2 + lLocationXTmp) > m_lLocationX And (m_lLine11X2 - lLocationXTmp) < m_lLocationX) And _
-                            ((m_lLine11Y2 + lLocationXTmp) > m_lLocationY And (m_lLine11Y2 - lLocationXTmp) < m_lLocationY)) And m_lMouseMoveDelayFlag2 = 0) _
+                    ElseIf ((((m_lLine11X2 + lHandleRadius) > m_lLocationX And (m_lLine11X2 - lHandleRadius) < m_lLocationX) And _
+                            ((m_lLine11Y2 + lHandleRadius) > m_lLocationY And (m_lLine11Y2 - lHandleRadius) < m_lLocationY)) And m_lMouseMoveDelayFlag2 = 0) _
                             Or (m_lMouseMoveDelayFlag <> 0 And m_lMouseMoveDelayFlag2 = 2) Then
                         m_lMouseMoveDelayFlag2 = 2
                         m_lLine11X2 = m_lLocationX
@@ -741,8 +741,8 @@ CloseSettingFile:
                         m_lLine11X2Pix = (m_lMargeDefX / PictureBox1.Width) * m_lLine11X2
                         m_lLine11Y2Pix = (m_lMargeDefY / PictureBox1.Height) * m_lLine11Y2
                         ' 終点線１Pointを動かす
-                    ElseIf ((((m_lLine12X1 + lLocationXTmp) > m_lLocationX And (m_lLine12X1 - lLocationXTmp) < m_lLocationX) And _
-                            ((m_lLine12Y1 + lLocationXTmp) > m_lLocationY And (m_lLine12Y1 - lLocationXTmp) < m_lLocationY)) And m_lMouseMoveDelayFlag2 = 0) _
+                    ElseIf ((((m_lLine12X1 + lHandleRadius) > m_lLocationX And (m_lLine12X1 - lHandleRadius) < m_lLocationX) And _
+                            ((m_lLine12Y1 + lHandleRadius) > m_lLocationY And (m_lLine12Y1 - lHandleRadius) < m_lLocationY)) And m_lMouseMoveDelayFlag2 = 0) _
                             Or (m_lMouseMoveDelayFlag <> 0 And m_lMouseMoveDelayFlag2 = 3) Then
                         m_lMouseMoveDelayFlag2 = 3
                         m_lLine12X1 = m_lLocationX
@@ -750,8 +750,8 @@ CloseSettingFile:
                         m_lLine12X1Pix = (m_lMargeDefX / PictureBox1.Width) * m_lLine12X1
                         m_lLine12Y1Pix = (m_lMargeDefY / PictureBox1.Height) * m_lLine12Y1
                         ' 終点線２Pointを動かす
-                    ElseIf ((((m_lLine12X2 + lLocationXTmp) > m_lLocationX And (m_lLine12X2 - lLocationXTmp) < m_lLocationX) And _
-                            ((m_lLine12Y2 + lLocationXTmp) > m_lLocationY And (m_lLine12Y2 - lLocationXTmp) < m_lLocationY)) And m_lMouseMoveDelayFlag2 = 0) _
+                    ElseIf ((((m_lLine12X2 + lHandleRadius) > m_lLocationX And (m_lLine12X2 - lHandleRadius) < m_lLocationX) And _
+                            ((m_lLine12Y2 + lHandleRadius) > m_lLocationY And (m_lLine12Y2 - lHandleRadius) < m_lLocationY)) And m_lMouseMoveDelayFlag2 = 0) _
                             Or (m_lMouseMoveDelayFlag <> 0 And m_lMouseMoveDelayFlag2 = 4) Then
                         m_lMouseMoveDelayFlag2 = 4
                         m_lLine12X2 = m_lLocationX
@@ -836,12 +836,12 @@ CloseSettingFile:
                     End If
 
                     ' Passing the pixel point through display coordinates and back snaps it to the
-                    ' display grid, the same way clicks are handled. It also leaves m_lTemp1/2 at
+                    ' display grid, the same way clicks are handled. It also leaves m_lCrossX/Y at
                     ' the yellow circle's display position.
-                    m_lTemp1 = m_lBlackCircleX / (m_lMargeDefX / PictureBox1.Width)
-                    m_lTemp2 = m_lBlackCircleY / (m_lMargeDefY / PictureBox1.Height)
-                    m_lNowX = m_lTemp1
-                    m_lNowY = m_lTemp2
+                    m_lCrossX = m_lBlackCircleX / (m_lMargeDefX / PictureBox1.Width)
+                    m_lCrossY = m_lBlackCircleY / (m_lMargeDefY / PictureBox1.Height)
+                    m_lNowX = m_lCrossX
+                    m_lNowY = m_lCrossY
 
                     m_lPixNowY = (m_lMargeDefY / PictureBox1.Height) * m_lNowY
                     m_lPixNowX = (m_lMargeDefX / PictureBox1.Width) * m_lNowX
@@ -909,8 +909,8 @@ CloseSettingFile:
         m_lLine12X2 = (PictureBox1.Width * m_lLine12X2Pix) / m_lMargeDefX
         m_lLine12Y2 = (PictureBox1.Height * m_lLine12Y2Pix) / m_lMargeDefY
 
-        m_lTemp1 = (PictureBox1.Width * m_lPixNowX) / m_lMargeDefX
-        m_lTemp2 = (PictureBox1.Height * m_lPixNowY) / m_lMargeDefY
+        m_lCrossX = (PictureBox1.Width * m_lPixNowX) / m_lMargeDefX
+        m_lCrossY = (PictureBox1.Height * m_lPixNowY) / m_lMargeDefY
 
         m_lOrgSetClipTop = PictureBox1.Height * m_lOrgSetClipTopPix / m_lMargeDefY
         m_lOrgSetClipHeight = PictureBox1.Height * m_lOrgSetClipHeightPix / m_lMargeDefY
@@ -1043,7 +1043,7 @@ CloseSettingFile:
                 ' Endpoint handles stay m_lCircleSize2 display pixels at every zoom, unlike the
                 ' other marks. The yellow circle is left out while the segments do not cross.
                 If (m_lNotLineCrossEffectFlag = 0) Then
-                    e.Graphics.DrawEllipse(Pens.Yellow, (m_lTemp1 - lCirclePix3), (m_lTemp2 - lCirclePix3), m_lCircleSize2, m_lCircleSize2)
+                    e.Graphics.DrawEllipse(Pens.Yellow, (m_lCrossX - lCirclePix3), (m_lCrossY - lCirclePix3), m_lCircleSize2, m_lCircleSize2)
                 End If
                 e.Graphics.DrawLine(Pens.Red, m_lLine11X1, m_lLine11Y1, m_lLine11X2, m_lLine11Y2)
                 e.Graphics.DrawLine(Pens.Red, m_lLine12X1, m_lLine12Y1, m_lLine12X2, m_lLine12Y2)
