@@ -321,16 +321,16 @@ next_2:
     'Parameter
     '   (Input)
     '           CreatePath                      :   Create File Path
-    '           bIncludeFileNameInCratePath     :   TRUE==>File name is included in create path
+    '           bIncludeFileNameInCreatePath    :   TRUE==>File name is included in create path
     '                                               FALSE==>File name is not included in create path
     '================================================================================
     Function MakeDirEnhanced(ByVal CreatePath As String, _
-                             Optional ByVal bIncludeFileNameInCratePath As Boolean = False) As Integer
+                             Optional ByVal bIncludeFileNameInCreatePath As Boolean = False) As Integer
 
         Dim FullCreatePath As String
 
         ' With the flag set, "C:\out\a\b.png" becomes "C:\out\a\", so only the folder is created.
-        If bIncludeFileNameInCratePath = True Then
+        If bIncludeFileNameInCreatePath = True Then
             '
             'Create path is included the file name. So the file name should be erase
             'before create path.
@@ -346,7 +346,7 @@ next_2:
     End Function
 
     '================================================================================
-    'Function name  : ExtentionCompare
+    'Function name  : ExtensionCompare
     'Function overview  : Compare "Extention" of File
     'Return value       : True  ==> equal
     '                     False ==> Not equal
@@ -355,13 +355,13 @@ next_2:
     '           dopath    : Full path including extention
     '           extention : Extention to be compared
     '================================================================================
-    Function ExtentionCompare(ByVal dopath As String, ByVal extension As String) As Boolean
+    Function ExtensionCompare(ByVal dopath As String, ByVal extension As String) As Boolean
         Dim length As Integer
         Dim temp As String
         Dim fileext As String
         Dim i As Integer
 
-        ExtentionCompare = False
+        ExtensionCompare = False
 
         ' Both sides are lowered so the comparison ignores case. The extension is expected without
         ' the dot, e.g. "jpg".
@@ -376,7 +376,7 @@ next_2:
             If temp = "." Then
                 fileext = Mid(dopath, length - i + 2, i - 1)
                 If fileext = extension Then
-                    ExtentionCompare = True
+                    ExtensionCompare = True
                 End If
                 ' Setting i to length ends the loop after the Next step, so only the last dot is
                 ' checked. With no dot the result stays False.
@@ -451,7 +451,7 @@ next_2:
     End Function
 
     '================================================================================
-    'Function name  : getPersonalDocmentFolderPath
+    'Function name  : getPersonalDocumentFolderPath
     'Function overview  : Get path of Docment folder in User's profile
     '
     'Return value : path of docment folder
@@ -459,7 +459,7 @@ next_2:
     '   (Input)
     '    none
     '================================================================================
-    Function GetPersonalDocmentFolderPath() As String
+    Function GetPersonalDocumentFolderPath() As String
         Dim MyDocumentDir As String
         ' Personal maps to the user's Documents folder. The returned path has no trailing "\".
         MyDocumentDir = System.Environment.GetFolderPath( _
