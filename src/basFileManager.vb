@@ -443,11 +443,9 @@ next_2:
     '    none
     '================================================================================
     Function GetTempFolderPath() As String
-        Dim TempPath As String
         ' GetTempPath returns the folder with a trailing "\", so a file name can be appended
         ' directly.
-        TempPath = System.IO.Path.GetTempPath()
-        Return TempPath
+        Return System.IO.Path.GetTempPath()
     End Function
 
     '================================================================================
@@ -460,10 +458,8 @@ next_2:
     '    none
     '================================================================================
     Function GetPersonalDocumentFolderPath() As String
-        Dim MyDocumentDir As String
         ' Personal maps to the user's Documents folder. The returned path has no trailing "\".
-        MyDocumentDir = System.Environment.GetFolderPath( _
+        Return System.Environment.GetFolderPath( _
             System.Environment.SpecialFolder.Personal)
-        Return MyDocumentDir
     End Function
 End Module

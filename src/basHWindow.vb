@@ -34,20 +34,14 @@ Module basHWindow
                         ByRef wx As Integer, _
                         ByRef wy As Integer) As Integer
 
-        Dim rv As Integer
         ' wx and wy are width and height, not the far corner. True goes in as -1, which the API
         ' treats as repaint. The result is nonzero on success.
-        rv = MoveWindow(hwnd, ox, oy, wx, wy, True)
-        Return rv
+        Return MoveWindow(hwnd, ox, oy, wx, wy, True)
     End Function
 
     Function GetWorkArea(ByRef lpRect As RectParamSPI) As Integer
-        Dim rv As Integer
-
         ' The result is nonzero on success, with lpRect filled. False goes in as uiParam 0.
-        rv = SystemParametersInfo(SPI_GETWORKAREA, False, lpRect, 0)
-
-        Return rv
+        Return SystemParametersInfo(SPI_GETWORKAREA, False, lpRect, 0)
 
     End Function
 End Module

@@ -174,7 +174,6 @@ Module basMessageProc
         Dim cm As New WinProcClass
         ' Kept in a module field so the delegate is not collected while the window lives.
         CallBackWndProc = New CallBackWndProcDelegate(AddressOf cm.WndProc)
-        Dim AddAddressOf As IntPtr
 
         ' RegisterWindowMessage returns the same ID in every process for the same string, so the
         ' companion must register identical names.
@@ -193,14 +192,12 @@ Module basMessageProc
         OldWndProc = GetWindowLong(mhwnd, GWL_WNDPROC)
         hLoadWnd = mhwnd
 
-        AddAddressOf = System.Runtime.InteropServices.Marshal.GetFunctionPointerForDelegate(CallBackWndProc)
-        SetWindowLong(mhwnd, GWL_WNDPROC, AddAddressOf)
+        SetWindowLong(mhwnd, GWL_WNDPROC, Marshal.GetFunctionPointerForDelegate(CallBackWndProc))
 
     End Sub
 
     Sub FuncUnLoad()
-        Dim hWnd As Integer = hLoadWnd
-        SetWindowLong(hWnd, GWL_WNDPROC, OldWndProc)
+        SetWindowLong(hLoadWnd, GWL_WNDPROC, OldWndProc)
     End Sub
 
     Sub MessageSendInit(ByVal lWndHandle As Integer)

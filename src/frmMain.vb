@@ -717,7 +717,7 @@ CloseSettingFile:
             If (m_lOrgSettingFlg <> 0) Then
                 If (cmbMark.SelectedIndex = 2) Then
                     ' 始点線１Pointを動かす
-                    lHandleRadius = CLng(m_lCircleSize2 / 2)
+                    lHandleRadius = m_lCircleSize2 / 2
                     ' An endpoint is grabbed when no endpoint is held and the cursor is within
                     ' m_lCircleSize2/2 display pixels of it on both axes. m_lMouseMoveDelayFlag2
                     ' records the held endpoint (1 to 4), so a fast drag keeps moving it after the
@@ -967,8 +967,8 @@ CloseSettingFile:
                 ' The outer circle has diameter m_lCircleSizeMerge and the inner one half of that,
                 ' both centred on the mark. Example: 300 gives offsets 150 and 75 and sizes 300
                 ' and 150.
-                lCirclePix3 = CLng(m_lCircleSizeMerge / 2)
-                Dim lCircle3 As Long = CLng(m_lCircleSizeMerge / 4)
+                lCirclePix3 = m_lCircleSizeMerge / 2
+                Dim lCircle3 As Long = m_lCircleSizeMerge / 4
                 e.Graphics.DrawEllipse(Pens.Red, (m_lNowX - lCirclePix3), (m_lNowY - lCirclePix3), m_lCircleSizeMerge, m_lCircleSizeMerge)
                 e.Graphics.DrawEllipse(Pens.Red, (m_lNowX - lCircle3), (m_lNowY - lCircle3), lCirclePix3, lCirclePix3)
 
@@ -1039,7 +1039,7 @@ CloseSettingFile:
                 e.Graphics.DrawLine(Pens.Red, m_lLine10X1, m_lLine10Y1, m_lLine10X2, m_lLine10Y2)
             ElseIf (cmbMark.SelectedIndex = 2) Then
                 ' マーク３の表示
-                lCirclePix3 = CLng(m_lCircleSize2 / 2)
+                lCirclePix3 = m_lCircleSize2 / 2
                 ' Endpoint handles stay m_lCircleSize2 display pixels at every zoom, unlike the
                 ' other marks. The yellow circle is left out while the segments do not cross.
                 If (m_lNotLineCrossEffectFlag = 0) Then
