@@ -505,9 +505,9 @@ CloseSettingFile:
             m_lOrgSetClipLeftPix = 0
             m_lOrgSetClipWidthPix = m_lMargeDefX - 1
         Else
-            m_lOrgSetClipTopPix = CLng(m_lMargeDefY / 2) - (2000# / m_lScanStep) + m_lOrgSetShiftPix
+            m_lOrgSetClipTopPix = CLng(m_lMargeDefY / 2) - (ORG_OFFSET / m_lScanStep) + m_lOrgSetShiftPix
             m_lOrgSetClipHeightPix = (4000# / m_lScanStep)
-            m_lOrgSetClipLeftPix = CLng(m_lMargeDefX / 2) - (2000# / m_lScanStep)
+            m_lOrgSetClipLeftPix = CLng(m_lMargeDefX / 2) - (ORG_OFFSET / m_lScanStep)
             m_lOrgSetClipWidthPix = (4000# / m_lScanStep)
         End If
         ' The unsuffixed clip fields hold the same rectangle in display pixels for
